@@ -4,10 +4,6 @@ Imports Useful
 Imports System.IO
 
 Partial Public Class WordTypingModule
-#Region "Class variables"
-    Private Property m_objWP As Object
-#End Region
-
 #Region "ITypingModule Interface"
     Public Function DocumentLoad(ByVal DocName As String, ByVal DataSourceFile As String, ByVal TemplateFile As String) As Integer
         On Error GoTo VBError

@@ -10,54 +10,6 @@ Imports ElteTor.TypingModuleSupport
 Partial Public Class WordTypingModule
     Implements IDisposable
 
-#Region "Member Variables"
-
-    Private m_fileVersion As FileVersionInfo   ' File version info for this dll
-
-    '-- Member variables
-    Private m_MsgLog As MsgLog
-
-    Private m_bInit As Boolean ' update init
-
-    'use the enum index as the key
-    Private m_aCounts() As VS_CHAR_COUNT
-
-    Private Const TM_DATA_DELIM As String = "*@!|((~"
-
-    'document name used for TempPath
-    Private WithEvents m_objWP As Object 'work Word processor
-    Private m_sDocName As String  ' Document used as template 
-
-    Private m_bVisible As Boolean
-
-    ' Dont Save document before exiting Word 
-    Private m_bDoNotSave As Boolean
-    'Number of pages taken from the m_objWP
-    Private m_lNumPages As Integer
-
-    '-- collection of normals (AutoText) in the template
-    '   if and when NormalsRefresh is called
-    Private m_colNormals As Collection
-    Private m_lNormalsCharCount As Integer ' number of chars in normals
-    Private m_lNextNormalsID As Integer    ' next ID to use for adding normals
-
-    '-- number of characters in m_objWP template at startup/initialization
-    Private m_lTemplateCharCount As Integer
-
-    '-- Saved selection position
-    Private m_bmPos As Object
-
-    '-- When a document is opened, the last bookmarks will be written to the notes
-    '   collection so that if the user sets a note ID number manually, the notes
-    '   collection will have the latest bookmarks.  
-    Private m_colDocNotes As Collection
-
-    '-- The document was loaded from file or new document from template
-    Private m_bDocumentLoaded As Boolean
-    'access to the last error
-    Private m_sLastErr As String
-#End Region
-
 #Region "Public Functions & Routines"
 
     Public Function NormalsRefresh() As Integer

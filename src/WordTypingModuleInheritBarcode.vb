@@ -22,7 +22,7 @@ Partial Public Class WordTypingModule
     End Function
 
 
-    Private Sub MISAVANFormattingMacro(ByVal wdDoc As Object)
+    Private Sub ALGFormattingMacro(ByVal wdDoc As Object)
         'Pairs of (text to find, replacement text)
         Dim arrWordChanges() As String = {
             "alrighty", "all righty",
@@ -104,7 +104,7 @@ Partial Public Class WordTypingModule
         Dim NumOfBlanksBeforeKey As Integer = 10
 
         'Count the number of blank lines above the Key columns
-        nBlankLinesAboveKey = MISAVANGetBlankLineCountAboveDocumentKey(wdDoc, NumOfBlanksBeforeKey)
+        nBlankLinesAboveKey = ALGGetBlankLineCountAboveDocumentKey(wdDoc, NumOfBlanksBeforeKey)
 
         'Reset the Find & Replace settings
         With wdDoc.ActiveWindow.Selection.Find
@@ -233,7 +233,7 @@ Partial Public Class WordTypingModule
             .Font.Name = "Times New Roman"
         End With
 
-        MISAVANRemoveExtraParagraphsFromDocumentKey(wdDoc, nBlankLinesAboveKey, NumOfBlanksBeforeKey)
+        ALGRemoveExtraParagraphsFromDocumentKey(wdDoc, nBlankLinesAboveKey, NumOfBlanksBeforeKey)
 
     End Sub
     Public Function DocNotesText(ByVal Index As Integer) As String
