@@ -343,7 +343,7 @@ Module TypingModuleSupport
             sRet = sRet & sLine & sEOL
         End If
         If Len(t.sAttendingName) Then
-            sLine = "Attending ID: " & t.sAttendingName
+            sLine = "Attending Name: " & t.sAttendingName
             sRet = sRet & sLine & sEOL
         End If
         ' These use .Length, so a Nothing value here raises an error. The handler then returns the

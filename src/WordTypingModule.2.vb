@@ -40,7 +40,7 @@ Partial Public Class WordTypingModule
                 TBMRange.Range.InsertBefore(sNewText)
                 With m_objWP
                     .Selection.ExtendMode = True
-                    .Selection.SetRange(Start:=TBMRange.Range.Start + Len(sNewText), [End]:=TBMRange.Range.End + Len(sNewText))
+                    .Selection.SetRange(Start:=TBMRange.Range.Start + Len(sNewText), [End]:=TBMRange.Range.End)
                     .Selection.Text = ""
                     .Selection.ExtendMode = False
                 End With
