@@ -148,7 +148,7 @@ Module TypingModuleSupport
         Public lNormalCount As Int32
     End Structure
     '************ FUNCTIONS ***********************
-    Public Sub AddToCounts(ByVal tAddToData As VS_CHAR_COUNT, ByVal tAddFromData As VS_CHAR_COUNT, ByVal iMultiple As Int32)
+    Public Sub AddToCounts(ByRef tAddToData As VS_CHAR_COUNT, ByVal tAddFromData As VS_CHAR_COUNT, ByVal iMultiple As Int32)
         With tAddToData
             .lBoldCount += iMultiple * tAddFromData.lBoldCount
             .lBoldOnCount += iMultiple * tAddFromData.lBoldOnCount
@@ -163,7 +163,7 @@ Module TypingModuleSupport
             .lCountSpaces += iMultiple * tAddFromData.lCountSpaces
         End With
     End Sub
-    Public Sub ClearCounts(ByVal tData As VS_CHAR_COUNT)
+    Public Sub ClearCounts(ByRef tData As VS_CHAR_COUNT)
 
         With tData
             .lCount = 0

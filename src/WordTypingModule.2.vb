@@ -336,7 +336,7 @@ wActionError:
 
 
     Private Sub CountCharacters(ByVal wdRange As Object,
-                              ByVal tData As TypingModuleSupport.VS_CHAR_COUNT, ByVal bClearCounts As Boolean)
+                              ByRef tData As TypingModuleSupport.VS_CHAR_COUNT, ByVal bClearCounts As Boolean)
         'counts the characters per the code contained in tCC
         Dim iCount As Integer
         Dim bFindBoldFailed As Boolean
@@ -359,8 +359,8 @@ wActionError:
         tCCSave.Clone(tData)
 
 
-        ' Find redefines wdRange to each match, so the original bounds are kept here for the
-        ' fallback.
+        ' Find redefines wdRange to each match, so the original bounds are kept here to restore
+        ' before each pass and for the fallback.
         iStart = wdRange.Start
         iEnu = wdRange.End
 
@@ -369,6 +369,8 @@ wActionError:
 
         For iVSTMCountFieldType = VS_FORMATTING.VS_FORMATTING_BOLD To VS_FORMATTING.VS_FORMATTING_UNDERLINE
             iCount = 0
+            wdRange.Start = iStart
+            wdRange.End = iEnu
             ' -6 can never equal a range start, so the first match is never taken as a repeat.
             Dim vEnd As Integer = -6
             With wdRange.Find

@@ -4,7 +4,7 @@ Imports Microsoft.Win32
 Partial Public Class WordTypingModule
 
 #Region "ZenneRix Methods"
-    Private Sub CountCharactersUsingWDChars(ByVal wdChars As Object, ByVal tData As TypingModuleSupport.VS_CHAR_COUNT, _
+    Private Sub CountCharactersUsingWDChars(ByVal wdChars As Object, ByRef tData As TypingModuleSupport.VS_CHAR_COUNT, _
                                             ByVal bClearCounts As Boolean)
         Dim i As Integer
         Dim wdChr

@@ -116,6 +116,7 @@ Partial Public Class WordTypingModule
                 WritePrivateProfileString("Typing Module", "C1", GetCryptLongString(iCount), gtInfo.sTxtFile)
                 LogMsg("DocumentLoad: Done Setting template character count")
             End If
+            TemplateRefresh()
         Else
             ' With On Error GoTo VBError active, this raise does not escape. The caller gets 1 and
             ' LastErrorText reads "Invalid Document".
@@ -207,6 +208,12 @@ VBError:
 
     Function DocumentSave() As Integer
         DocumentSave = ITypingModule_DoDocActionPrivate(DocAction.ACTION_SAVE, True, "", "")
+        If DocumentSave = 0 Then
+            CountCharacters(m_objWP.ActiveDocument.Content, m_aCounts(TM_COUNT_SECTION.DOCUMENT), True)
+            m_lTotalCharCount = m_aCounts(TM_COUNT_SECTION.DOCUMENT).lCount
+            m_lOrdinaryCharCount = m_lTotalCharCount - TemplateChars - NormalsChars - m_lDocNotesCharCount
+            m_lNumPages = m_objWP.ActiveDocument.Content.Information(WDInformation.wdNumberOfPagesInDocument)
+        End If
     End Function
 
     ReadOnly Property DocumentTotalChars() As Integer
