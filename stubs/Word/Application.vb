@@ -4,7 +4,8 @@ Imports System.Runtime.InteropServices
 
 <ProgId("Word.Application")>
 Public Class Application
-    Friend Shared Clipboard As Range = Nothing
+    Friend Shared ClipboardText As String = ""
+    Friend Shared ClipboardFlags As New List(Of Integer)
     Private m_oActive As Document = Nothing
 
     Public Sub New()

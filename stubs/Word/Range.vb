@@ -85,9 +85,8 @@ Public Class Range
     End Function
 
     Public Sub Copy()
-        Application.Clipboard = New Range(New Document(Doc.Application, "", ""), 0, 0)
-        Application.Clipboard.Doc.Replace(0, 0, Text, Doc.Flags.GetRange(Start, [End] - Start), Nothing)
-        Application.Clipboard.End = [End] - Start
+        Application.ClipboardText = Text
+        Application.ClipboardFlags = Doc.Flags.GetRange(Start, [End] - Start)
     End Sub
 
     Public Sub [Select]()
@@ -224,10 +223,8 @@ Public Class Selection
     End Sub
 
     Public Sub Paste()
-        Dim oClip As Range = Application.Clipboard
-        Dim iStart As Integer = SelStart
-        m_oDoc.Replace(SelStart, SelEnd, oClip.Text, oClip.Doc.Flags.GetRange(0, oClip.End), Nothing)
-        SetRange(iStart + oClip.End, iStart + oClip.End)
+        Dim iEnd As Integer = SelStart + m_oDoc.Replace(SelStart, SelEnd, Application.ClipboardText, Application.ClipboardFlags, Nothing)
+        SetRange(iEnd, iEnd)
     End Sub
 
     ''' <summary>
