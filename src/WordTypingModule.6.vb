@@ -234,7 +234,7 @@ Partial Public Class WordTypingModule
               'Date
               Dim dtData As Date
 
-              If (sData.Trim.Substring(1, 1) = "#") Then
+              If (sData.Trim.Substring(0, 1) = "#") Then
                 LogMsg("Literal date")
                 dtData = sData
               Else

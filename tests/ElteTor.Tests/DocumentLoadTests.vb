@@ -9,7 +9,7 @@ Public Class DocumentLoadTests
         Return WriteFile(sDir, "job.txt",
             "[CMP DESC]", "Patient First Name=Ann", "Patient Last Name=Lee", "JobNum=42", "Dictated Time=01/02/2026",
             "AttendingID=A7", "AttendingName=Dr Hale", "Work Type=12", "Work Type Name=Letter",
-            "[Additional Info]", "Claim=C-9", "Doctor Note=see me", "Answer=no", "Other=maybe",
+            "[Additional Info]", "Claim=C-9", "Doctor Note=see me", "Answer=no", "Other=maybe", "Visit=#04/05/2026#",
             "[DocumentKey]", "FCount=1", "FNDelim=:", "FN1=Claim", "FD1=C-9")
     End Function
 
@@ -27,10 +27,10 @@ Public Class DocumentLoadTests
         Dim sDir As String = NewFolder()
         Dim sData As String = DataFile(sDir)
         ' Same-place bookmarks show the fill order: the one filled later stands first. A format the
-        ' configuration lacks (snote) leaves the data as it is.
+        ' configuration lacks (snote) leaves the data as it is. A date written between # marks is taken as it is.
         Dim sTemplate As String = WriteFile(sDir, "letter.dot",
             "<b>Re:</b> <a name=""PatientName_seq1""></a><a name=""JobNumber_fmtnum_seq2""></a>",
-            "Name <a name=""PatientName_2""></a>, date <a name=""DateDictated_fmtlong""></a>, <a name=""Claim""></a> <a name=""Doctor_space_Note_fmtsnote""></a>",
+            "Name <a name=""PatientName_2""></a>, date <a name=""DateDictated_fmtlong""></a> <a name=""Visit_fmtlong""></a>, <a name=""Claim""></a> <a name=""Doctor_space_Note_fmtsnote""></a>",
             "Answer <select name=""Answer"" default=""1"" value=""1""><option>Yes</option><option>No</option></select> <select name=""Other"" default=""1"" value=""2""><option>Yes</option><option>No</option></select> <input name=""Claim_3"" value="""">",
             "<a name=""DocumentKey""></a>")
         Dim tm As WordTypingModule = InitializedModule()
@@ -43,13 +43,13 @@ Public Class DocumentLoadTests
         Dim sSaved As String = File.ReadAllText(sDoc)
         Assert.Equal(
             "<b>Re:</b> <a name=""PatientName_seq1"">Ann Lee</a><a name=""JobNumber_fmtnum_seq2"">00042</a>" & vbLf &
-            "Name <a name=""PatientName_2"">Ann Lee</a>, date <a name=""DateDictated_fmtlong"">2026/01/02</a>, <a name=""Claim"">C-9</a> <a name=""Doctor_space_Note_fmtsnote"">see me</a>" & vbLf &
+            "Name <a name=""PatientName_2"">Ann Lee</a>, date <a name=""DateDictated_fmtlong"">2026/01/02</a> <a name=""Visit_fmtlong"">2026/04/05</a>, <a name=""Claim"">C-9</a> <a name=""Doctor_space_Note_fmtsnote"">see me</a>" & vbLf &
             "Answer <select name=""Answer"" default=""1"" value=""2""><option>Yes</option><option>No</option></select> <select name=""Other"" default=""1"" value=""2""><option>Yes</option><option>No</option></select> <input name=""Claim_3"" value=""C-9"">" & vbLf &
             "<a name=""DocumentKey"">Claim:C-9</a>" & vbLf, sSaved)
         Assert.Equal("*@!|((~00042*@!|((~", Useful.GetVBPrivateProfileString("Typing Module", "BM_JobNumber_fmtnum_seq2", 100, sData))
         Assert.Equal("*@!|((~see me*@!|((~", Useful.GetVBPrivateProfileString("Typing Module", "BM_Doctor_space_Note_fmtsnote", 100, sData))
         ' Characters.Count of the filled document: its text, a paragraph mark a line.
-        Assert.Equal(86, StoredCount(sData))
+        Assert.Equal(97, StoredCount(sData))
     End Sub
 
     <Fact>
