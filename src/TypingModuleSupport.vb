@@ -760,6 +760,8 @@ L1:                                                         '<Annotate-5139>
             ' characters.
             lRead = Useful.GetPrivateProfileSection(sSection, sInBuf, lStartLen, sInFile)
         Loop While lRead = (lStartLen - 2) And lStartLen <= 32000
+        ' Only the characters read count; the NUL that ends the last entry adds no entry.
+        sInBuf = Left(sInBuf, lRead).TrimEnd(Chr(0))
         'read in the buffer from the profile section.
         If Len(sInBuf) Then
             Dim i As Int32

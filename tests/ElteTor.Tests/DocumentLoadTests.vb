@@ -50,6 +50,9 @@ Public Class DocumentLoadTests
         Assert.Equal("*@!|((~see me*@!|((~", Useful.GetVBPrivateProfileString("Typing Module", "BM_Doctor_space_Note_fmtsnote", 100, sData))
         ' Characters.Count of the filled document: its text, a paragraph mark a line.
         Assert.Equal(97, StoredCount(sData))
+        ' The sections read as their entries alone, and a missing one as none.
+        Assert.Equal(10, UBound(gtInfo.aAdditionalInfo))
+        Assert.Equal(0, VW_ReadSection(sData, "No Such Section", gtInfo.aAdditionalInfo, False))
     End Sub
 
     <Fact>
