@@ -205,10 +205,11 @@ Partial Public Class WordTypingModule
             m_wdDoc = wdDocToUse
         Catch ex As Exception
             ' A corrupt file is recognised only by message text, and the match covers both
-            ' "Corrupt" and "corrupt". Any other open failure is swallowed, so m_wdDoc stays
-            ' Nothing and nothing is activated.
+            ' "Corrupt" and "corrupt". Any other open failure is raised to the caller.
             If ex.Message.Contains("orrupt") Then
                 bDocumentCorrupted = True
+            Else
+                Throw
             End If
         End Try
 
