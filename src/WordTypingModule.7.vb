@@ -273,10 +273,13 @@ Label_Err:
         Dim doc As Object
         ' Documents.Add treats the file as a template, so a new untitled copy is opened and the
         ' file itself is not modified; closing without saving discards the copy once its content
-        ' is on the clipboard.
+        ' is on the clipboard, or when copying it fails.
         doc = m_objWP.Documents.Add(DocumentName)
-        doc.Content.Copy
-        doc.Close(False)
+        Try
+            doc.Content.Copy
+        Finally
+            doc.Close(False)
+        End Try
     End Sub
 
     'VSCPCSTM-48
