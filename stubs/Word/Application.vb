@@ -129,11 +129,11 @@ Public Class Dialog
     End Function
 End Class
 
+''' <summary>
+''' The stand-in runs no macros, so there are none to disable.
+''' </summary>
 Public Class WordBasic
-    Public Property AutoMacrosDisabled As Integer
-
     Public Sub DisableAutoMacros(ByVal Disable As Integer)
-        AutoMacrosDisabled = Disable
     End Sub
 End Class
 
