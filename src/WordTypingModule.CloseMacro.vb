@@ -105,7 +105,7 @@ Partial Public Class WordTypingModule
         For Each i In wdDoc.Paragraphs
             wdPara = i.Range
             ' Empty paragraphs and paragraphs inside tables are skipped for the duplicate check.
-            If (wdPara.Text.Length > 0) And (Not wdPara.Information(WDInformation.wdWithinTable)) Then
+            If (wdPara.Text.Length > 0) And (Not wdPara.Information(WdInformation.wdWithinTable)) Then
                 tPara = wdPara.Text
                 If tPara IsNot Nothing Then
                     nColon = InStr(1, tPara, ":")
@@ -226,9 +226,9 @@ abortcompletion:
         If GoToBookmark(wdDoc, "DocumentKey") Then
             wdSel = wdDoc.ActiveWindow.Selection
             While nCnt < MaxBlankLineCount
-                wdSel.MoveUp(Unit:=WdUnits.wdLine, Count:=1, Extend:=WDMovementType.wdMove)
-                wdSel.HomeKey(Unit:=WdUnits.wdLine, Extend:=WDMovementType.wdMove)
-                wdSel.EndKey(Unit:=WdUnits.wdLine, Extend:=WDMovementType.wdExtend)
+                wdSel.MoveUp(Unit:=WdUnits.wdLine, Count:=1, Extend:=WdMovementType.wdMove)
+                wdSel.HomeKey(Unit:=WdUnits.wdLine, Extend:=WdMovementType.wdMove)
+                wdSel.EndKey(Unit:=WdUnits.wdLine, Extend:=WdMovementType.wdExtend)
                 ' MoveUp does not move from the first line, so a repeated start means the top of
                 ' the document has been reached.
                 If wdSel.Range.Start = nLast Then
@@ -271,17 +271,17 @@ abortcompletion:
         If GoToBookmark(wdDoc, "DocumentKey") Then
             With wdDoc.ActiveWindow.Selection
                 While (Not bAtTop)
-                    .HomeKey(Unit:=WdUnits.wdLine, Extend:=WDMovementType.wdMove)
-                    .MoveRight(Unit:=WdUnits.wdCharacter, Count:=1, Extend:=WDMovementType.wdExtend)
+                    .HomeKey(Unit:=WdUnits.wdLine, Extend:=WdMovementType.wdMove)
+                    .MoveRight(Unit:=WdUnits.wdCharacter, Count:=1, Extend:=WdMovementType.wdExtend)
                     ' A first character that is empty or a bare paragraph mark would give no
                     ' token, so the whole line is taken instead and tested as blank.
                     If (.Range.Text = "") Or (.Range.Text = vbCr) Or (.Range.Text = vbLf) Then
                         'in a table and no characters in this column on this row
-                        .HomeKey(Unit:=WdUnits.wdLine, Extend:=WDMovementType.wdMove)
-                        .EndKey(Unit:=WdUnits.wdLine, Extend:=WDMovementType.wdExtend)
+                        .HomeKey(Unit:=WdUnits.wdLine, Extend:=WdMovementType.wdMove)
+                        .EndKey(Unit:=WdUnits.wdLine, Extend:=WdMovementType.wdExtend)
                     Else
                         'Paragraph is long enough to grab 4 characters
-                        .MoveRight(Unit:=WdUnits.wdCharacter, Count:=4, Extend:=WDMovementType.wdExtend)
+                        .MoveRight(Unit:=WdUnits.wdCharacter, Count:=4, Extend:=WdMovementType.wdExtend)
                     End If
                     If .Range.Start = nLast Then
                         'we're at the top
@@ -330,7 +330,7 @@ abortcompletion:
                     ' The scan runs downward from the DocumentKey line, one line per pass. An
                     ' unchanged start after MoveDown means the end of the document has been
                     ' reached.
-                    .MoveDown(Unit:=WdUnits.wdLine, Count:=1, Extend:=WDMovementType.wdMove)
+                    .MoveDown(Unit:=WdUnits.wdLine, Count:=1, Extend:=WdMovementType.wdMove)
                 End While
             End With
             ' This moves the selection, so the bookmark has to be found again below.
@@ -351,9 +351,9 @@ abortcompletion:
                     'We want there to be only BlankLinesAboveDocKeyCountAtStart amount there
                     'prior to it.
                     nParasToKeep = 2
-                    .MoveUp(Unit:=WdUnits.wdLine, Count:=nParasToKeep, Extend:=WDMovementType.wdMove)
+                    .MoveUp(Unit:=WdUnits.wdLine, Count:=nParasToKeep, Extend:=WdMovementType.wdMove)
                 End If
-                .MoveDown(Unit:=WdUnits.wdLine, Count:=nKeepCount + nParasToKeep, Extend:=WDMovementType.wdExtend)
+                .MoveDown(Unit:=WdUnits.wdLine, Count:=nKeepCount + nParasToKeep, Extend:=WdMovementType.wdExtend)
                 'At this point, the extra blank lines should be on the same line as the Document Key.
                 'Now we pick up the extra blank lines from the DocumentKey.
                 With .Range

@@ -71,12 +71,12 @@ Partial Public Class WordTypingModule
     End Enum
     '
     Private Enum WdUnits
-        wdCHaracter = 1
+        wdCharacter = 1
         wdLine = 5
         wdStory = 6
     End Enum
     '
-    Private Enum WDMovementType
+    Private Enum WdMovementType
         wdMove = 0
         wdExtend = 1
     End Enum
@@ -109,7 +109,7 @@ Partial Public Class WordTypingModule
         wdStatisticLines = 1
     End Enum
     '
-    Private Enum WDInformation
+    Private Enum WdInformation
         wdWithinTable = 12
         wdNumberOfPagesInDocument = 4
     End Enum

@@ -212,7 +212,7 @@ VBError:
             CountCharacters(m_objWP.ActiveDocument.Content, m_aCounts(TM_COUNT_SECTION.DOCUMENT), True)
             m_lTotalCharCount = m_aCounts(TM_COUNT_SECTION.DOCUMENT).lCount
             m_lOrdinaryCharCount = m_lTotalCharCount - TemplateChars - NormalsChars - m_lDocNotesCharCount
-            m_lNumPages = m_objWP.ActiveDocument.Content.Information(WDInformation.wdNumberOfPagesInDocument)
+            m_lNumPages = m_objWP.ActiveDocument.Content.Information(WdInformation.wdNumberOfPagesInDocument)
         End If
     End Function
 

@@ -223,8 +223,8 @@ Partial Public Class WordTypingModule
             .MoveUp(Unit:=WdUnits.wdLine, Count:=1)
             ' Selects from the line above the last line through the end of the story, so the
             ' Delete below acts on that selection.
-            .MoveDown(Unit:=WdUnits.wdLine, Count:=2, Extend:=WDMovementType.wdExtend)
-            .Delete(Unit:=WdUnits.wdCHaracter, Count:=1)
+            .MoveDown(Unit:=WdUnits.wdLine, Count:=2, Extend:=WdMovementType.wdExtend)
+            .Delete(Unit:=WdUnits.wdCharacter, Count:=1)
 
             .WholeStory()
             ' Applied to the whole story after the paragraph layout, so every paragraph ends up 12

@@ -383,9 +383,9 @@ exit_label:
                 wdRange.End = wdRange.Start + Len(BookmarkText)
                 If UCase(Left(wdRange.Text, Len(BookmarkText))) = UCase(BookmarkText) Then
                     If SelectText Then
-                        .ActiveDocument.ActiveWindow.Selection.MoveRight(Unit:=WdUnits.wdCHaracter, Count:=Len(BookmarkText), Extend:=WDMovementType.wdExtend)
+                        .ActiveDocument.ActiveWindow.Selection.MoveRight(Unit:=WdUnits.wdCharacter, Count:=Len(BookmarkText), Extend:=WdMovementType.wdExtend)
                     Else
-                        .ActiveDocument.ActiveWindow.Selection.MoveRight(Unit:=WdUnits.wdCHaracter, Count:=Len(BookmarkText))
+                        .ActiveDocument.ActiveWindow.Selection.MoveRight(Unit:=WdUnits.wdCharacter, Count:=Len(BookmarkText))
                     End If
                 End If
             End If
