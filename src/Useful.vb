@@ -10,7 +10,7 @@ Module Useful
     Public Function GetVBPrivateProfileString(sHeading As String, sGroup As String, iMaxLen As Integer, sFile As String) As String
         Dim sTemp As String, iLength As Integer, sDefault As String
 
-        On Error GoTo GetWinPrivateProfileString_Error
+        On Error GoTo GetVBPrivateProfileString_Error
         ' The API writes at most iMaxLen characters, terminator included, so longer values come
         ' back cut to iMaxLen - 1.
         sTemp = Space(iMaxLen)
@@ -31,7 +31,7 @@ Module Useful
         End If
         Exit Function
 
-GetWinPrivateProfileString_Error:
+GetVBPrivateProfileString_Error:
         GetVBPrivateProfileString = ""
         Exit Function
 

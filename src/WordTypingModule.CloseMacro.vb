@@ -94,14 +94,14 @@ Partial Public Class WordTypingModule
         Dim i
         Dim wdPara
         Dim tPara
-        Dim uc As Object
+        Dim sLastToken As Object
         Dim nColon As Object
         Dim sDup As String = ""
         Dim MsgResult As Microsoft.VisualBasic.MsgBoxResult
         'call to macro
         ALGFormattingMacro(wdDoc)
         ' "XX" matches no token, so the first speaker paragraph is never flagged.
-        uc = "XX"
+        sLastToken = "XX"
         For Each i In wdDoc.Paragraphs
             wdPara = i.Range
             ' Empty paragraphs and paragraphs inside tables are skipped for the duplicate check.
@@ -110,22 +110,22 @@ Partial Public Class WordTypingModule
                 If tPara IsNot Nothing Then
                     nColon = InStr(1, tPara, ":")
                     If nColon > 0 Then
-                        Dim psLastSpeakerTokens As Object = Left(tPara, nColon)
+                        Dim sToken As Object = Left(tPara, nColon)
                         'New check for duplicates
-                        Select Case psLastSpeakerTokens
+                        Select Case sToken
                             Case "Q:", "A:", "B:", "C:", "D:", "E:", "F:", "ATTY:", "INT:"
-                                If UCase(psLastSpeakerTokens) = UCase(uc) Then
+                                If UCase(sToken) = UCase(sLastToken) Then
                                     sDup = "Y"
                                 End If
                         End Select
                         ' Any colon prefix becomes the last speaker, not only the listed tokens.
                         ' "Q:", "Note:", "Q:" is therefore not a duplicate.
-                        uc = psLastSpeakerTokens
+                        sLastToken = sToken
                     ElseIf InStr(1, tPara, "[") > 0 Then
                         ' A bracketed line with no colon breaks a run of tokens. Lines with
-                        ' neither a colon nor a bracket leave uc unchanged, so blank lines between
-                        ' two "Q:" paragraphs still count as a duplicate.
-                        uc = Left(tPara, 1)
+                        ' neither a colon nor a bracket leave sLastToken unchanged, so blank
+                        ' lines between two "Q:" paragraphs still count as a duplicate.
+                        sLastToken = Left(tPara, 1)
                     End If
                 End If
             End If

@@ -132,17 +132,17 @@ Partial Public Class WordTypingModule
         ' for fields already cleared, then is raised again.
         On Error GoTo ProcError
         '
-        Dim sBMName As String
+        Dim sStoredData As String
         Dim uBMData() As TM_BMDATA
         Dim lErrNum As Integer
-        Dim sErrSource As String
+        Dim sErrDesc As String
         Dim lBMCollapsedCount As Integer
         Dim lBMCount As Integer
         Dim wdDoc As Object
         Dim i As Integer
         '
         lErrNum = 0
-        sErrSource = ""
+        sErrDesc = ""
         lBMCollapsedCount = 0
         lBMCount = 0
         '
@@ -153,7 +153,7 @@ Partial Public Class WordTypingModule
             GoTo Label_Err
         End If
         LogMsg("CBD: Done Activating")
-        Dim sT As String
+        Dim sOldResult As String
         wdDoc = m_objWP.ActiveDocument
         LogMsg("CBD: GetOrdered")
         lBMCount = GetOrderedBookmarks(wdDoc, uBMData)
@@ -164,11 +164,11 @@ Partial Public Class WordTypingModule
             LogMsg("Name is " & uBMData(i).FullName)
             '
             ' get stored data
-            sBMName = GetTMStoredString("BM_" & uBMData(i).FullName, sDataSourceFile)
-            LogMsg("Done getting TMStored String: " & sBMName)
+            sStoredData = GetTMStoredString("BM_" & uBMData(i).FullName, sDataSourceFile)
+            LogMsg("Done getting TMStored String: " & sStoredData)
             ' An empty stored string means no placeholder was recorded for this bookmark, so it is
             ' left alone.
-            If Len(sBMName) Then
+            If Len(sStoredData) Then
                 '
                 ' we retrieved stored bookmark data, now see if we need to clear the bookmark
                 '
@@ -184,14 +184,14 @@ Partial Public Class WordTypingModule
                     LogMsg("Getting end of range")
                     ' Limit the range to the stored text's length so only that prefix is compared,
                     ' ignoring case; stored "Date" checks the first 4 characters.
-                    objSel.End = objSel.Start + Len(sBMName)
+                    objSel.End = objSel.Start + Len(sStoredData)
                     LogMsg("Comparing text")
-                    If UCase(Left(objSel.Text, Len(sBMName))) _
-                            = UCase(sBMName) Then
+                    If UCase(Left(objSel.Text, Len(sStoredData))) _
+                            = UCase(sStoredData) Then
                         ' Deleting the matching text adds its length to the amount taken off the
                         ' stored character count.
                         objSel.Text = ""
-                        lBMCollapsedCount = Len(sBMName) + lBMCollapsedCount
+                        lBMCollapsedCount = Len(sStoredData) + lBMCollapsedCount
                     End If
                 Else
                     ' we are dealing with a form control
@@ -199,7 +199,7 @@ Partial Public Class WordTypingModule
                     With objFF
                         ' Keep the value from before any reset; it decides below whether the
                         ' length is counted.
-                        sT = .Result
+                        sOldResult = .Result
                         ' get current value
                         Select Case .Type
                             ' A text input is emptied whatever it held; its old length counts only
@@ -209,28 +209,28 @@ Partial Public Class WordTypingModule
                                 .Result = ""
                             ' A reset dropdown counts the change in result length: current "Maybe"
                             ' to default "No" adds 5 - 2 = 3, and a longer default makes it
-                            ' negative. sT is blanked, so the later match never adds to it.
+                            ' negative. sOldResult is blanked, so the later match never adds to it.
                             Case WdFieldType.wdFieldFormDropDown
                                 ' set dropdown to default
                                 If .DropDown.Value <> .DropDown.Default Then
                                     .DropDown.Value = .DropDown.Default
                                     lBMCollapsedCount = lBMCollapsedCount _
-                                            + (Len(sT) - Len(.Result))
-                                    sT = ""
+                                            + (Len(sOldResult) - Len(.Result))
+                                    sOldResult = ""
                                 Else
-                                    sT = ""
+                                    sOldResult = ""
                                 End If
                             Case Else
                                 ' we ignore these types of form fields
-                                sT = ""
+                                sOldResult = ""
                         End Select
                     End With
                     '
-                    If UCase(sT) = UCase(sBMName) Then
+                    If UCase(sOldResult) = UCase(sStoredData) Then
                         ' the user has not modified the field data, so
                         ' collapse the length of the data we stored for this field
                         lBMCollapsedCount = lBMCollapsedCount _
-                                + Len(sT)
+                                + Len(sOldResult)
                     End If
                 End If
             End If
@@ -256,12 +256,12 @@ Label_Exit:
             ' Keeps the original error number and description, with this routine named as the
             ' source.
             Call Err.Raise(lErrNum, _
-                "DocumentClearBookmarkData", sErrSource)
+                "DocumentClearBookmarkData", sErrDesc)
         End If
         Exit Sub
 ProcError:
         lErrNum = Err.Number
-        sErrSource = Err.Description
+        sErrDesc = Err.Description
         Resume Label_Exit
         Resume
 Label_Err:

@@ -12,7 +12,7 @@ Partial Public Class WordTypingModule
         'specified text
 
         Dim iAns As Integer
-        Dim TBMRange As Object
+        Dim tBM As Object
         Dim sBookmark As String
 
         On Error GoTo wDocNotesModifyError
@@ -32,15 +32,15 @@ Partial Public Class WordTypingModule
         'if it moved outside of its
         'bounds, the note will become
         'invalid
-        For Each TBMRange In m_objWP.ActiveDocument.Bookmarks
-            If TBMRange.Name = sBookmark Then
+        For Each tBM In m_objWP.ActiveDocument.Bookmarks
+            If tBM.Name = sBookmark Then
                 ' Assigning Range.Text on a bookmark's range deletes the bookmark, so the new text
                 ' is inserted first and the old text is then cleared, which keeps the note's
                 ' bookmark in place.
-                TBMRange.Range.InsertBefore(sNewText)
+                tBM.Range.InsertBefore(sNewText)
                 With m_objWP
                     .Selection.ExtendMode = True
-                    .Selection.SetRange(Start:=TBMRange.Range.Start + Len(sNewText), [End]:=TBMRange.Range.End)
+                    .Selection.SetRange(Start:=tBM.Range.Start + Len(sNewText), [End]:=tBM.Range.End)
                     .Selection.Text = ""
                     .Selection.ExtendMode = False
                 End With
@@ -58,7 +58,7 @@ Partial Public Class WordTypingModule
                 Exit For
             End If
 
-        Next TBMRange
+        Next tBM
 
         'restore WP's position
         DocPosRestore()
@@ -84,8 +84,8 @@ wDocNotesModifyError:
         'new note object for refresh
         Dim oDocNote As TMDocNote
 
-        Dim TBMRange As Object
-        Dim ans() As String
+        Dim tBM As Object
+        Dim sParts() As String
         Dim tbmName As String
         Dim Index As Integer
 
@@ -116,18 +116,18 @@ wDocNotesModifyError:
         m_lDocNotesCharCount = 0
         m_lNextDocNotesID = 0
 
-        For Each TBMRange In m_objWP.ActiveDocument.Bookmarks
+        For Each tBM In m_objWP.ActiveDocument.Bookmarks
 
-            If TBMRange.Name = "VMTMBM_DEF_MAIN" Then
+            If tBM.Name = "VMTMBM_DEF_MAIN" Then
                 'private bookmark that is created whether or not notes
                 'are selected - it is not a note and is left alone
             Else
                 ' For example, "VMTMBM_12" splits into "VMTMBM" and "12". A name without an
                 ' underscore gives one part and is never read as a note.
-                ans = TBMRange.Name.Split("_")
+                sParts = tBM.Name.Split("_")
 
-                If ans.Length >= 2 Then
-                    tbmName = ans(0)
+                If sParts.Length >= 2 Then
+                    tbmName = sParts(0)
                 Else
                     tbmName = ""
                 End If
@@ -136,12 +136,12 @@ wDocNotesModifyError:
                 'currently the field marker
                 'is of type Variable, and has
                 'a bookmark name of "VMTMBM_distinctText"
-                If tbmName = "VMTMBM" And TBMRange.Name.ToString.ToUpper <> mPosBMName.ToUpper Then
+                If tbmName = "VMTMBM" And tBM.Name.ToString.ToUpper <> mPosBMName.ToUpper Then
 
                     oDocNote = New TMDocNote()
 
-                    oDocNote.ID = TBMRange.Name
-                    oDocNote.Text = TBMRange.Range.Text
+                    oDocNote.ID = tBM.Name
+                    oDocNote.Text = tBM.Range.Text
 
                     m_colDocNotes.Add(oDocNote)
 
@@ -149,7 +149,7 @@ wDocNotesModifyError:
                     m_lDocNotesCharCount = m_lDocNotesCharCount + Len(oDocNote.Text) + 2
 
                     'get number of current doc note
-                    Index = Val(ans(1))
+                    Index = Val(sParts(1))
 
                     'get max number of used doc numbers
                     If Index > m_lNextDocNotesID Then
@@ -158,7 +158,7 @@ wDocNotesModifyError:
                 End If
             End If
 
-        Next TBMRange
+        Next tBM
 
         If m_colDocNotes.Count > 0 Then
             ' The "DOCUMENT NOTES" heading (14 characters) plus 2 is counted only when there is at
@@ -345,7 +345,7 @@ wActionError:
         Dim tCCSave As TypingModuleSupport.VS_CHAR_COUNT
 
         Dim iStart As Integer
-        Dim iEnu As Integer
+        Dim iEnd As Integer
 
         bFindBoldFailed = False
 
@@ -362,7 +362,7 @@ wActionError:
         ' Find redefines wdRange to each match, so the original bounds are kept here to restore
         ' before each pass and for the fallback.
         iStart = wdRange.Start
-        iEnu = wdRange.End
+        iEnd = wdRange.End
 
         'get total char count
         tData.lCount = wdRange.Characters.Count
@@ -370,9 +370,9 @@ wActionError:
         For iVSTMCountFieldType = VS_FORMATTING.VS_FORMATTING_BOLD To VS_FORMATTING.VS_FORMATTING_UNDERLINE
             iCount = 0
             wdRange.Start = iStart
-            wdRange.End = iEnu
+            wdRange.End = iEnd
             ' -6 can never equal a range start, so the first match is never taken as a repeat.
-            Dim vEnd As Integer = -6
+            Dim iLastStart As Integer = -6
             With wdRange.Find
                 .ClearFormatting()
                 'set a format based on the iteration
@@ -389,14 +389,14 @@ wActionError:
                     With .Parent
                         ' A match starting where the last one started means Find is not advancing.
                         ' The faster count is dropped.
-                        If vEnd = .Start Then
+                        If iLastStart = .Start Then
                             bFindBoldFailed = True
                             Exit While
                         Else
-                            vEnd = .Start
+                            iLastStart = .Start
                         End If
                         ' For example, a bold run from 10 to 15 adds 5.
-                        iCount = iCount + .End - vEnd
+                        iCount = iCount + .End - iLastStart
                     End With
                 End While
             End With
@@ -429,7 +429,7 @@ wActionError:
             LogMsg("Counting document using long method for " & m_sDocName)
             With wdRange
                 .Start = iStart
-                .End = iEnu
+                .End = iEnd
                 CountCharactersUsingWDChars(.Characters, tData, False)
             End With
         End If
