@@ -417,7 +417,6 @@ L0:
         InitDMTFileText = sRet
         Exit Function
 L1:                                                                         '<Annotate-4183>
-        Dim lError As Int32 = Err.Number                                    '<Annotate-4183>
         Resume L0                                                           '<Annotate-4183>
     End Function
     ''' <summary>
@@ -725,17 +724,15 @@ L1:                                                         '<Annotate-5139>
         '
         '          if iSection is not zero, [Additional Info xx] format is used
 
-        Dim lRet As Int32
         Dim sSection As String
 
         sSection = "Additional Info"
 
         If iSection > 0 Then
-            sSection = sSection & " " & CStr(iSection)
+            sSection = sSection & " " & iSection
         End If
 
-        lRet = VW_ReadSection(sInFile, sSection, AdditionalInfo, False)
-        VW_ReadAdditionalInfoTM = lRet
+        VW_ReadAdditionalInfoTM = VW_ReadSection(sInFile, sSection, AdditionalInfo, False)
     End Function
     ''' <summary>
     ''' Entry n of the section is stored as name at aData(2n-1) and value at aData(2n), so "A=1" as

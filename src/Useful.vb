@@ -37,10 +37,8 @@ GetVBPrivateProfileString_Error:
 
     End Function
     Public Function PutVBPrivateProfileString(sApp As String, sKey As String, sData As String, sFile As String) As Integer
-        Dim iTemp As Integer
         ' Nonzero means the write succeeded and zero means it failed. The result is returned
         ' unchanged.
-        iTemp = WritePrivateProfileString(sApp, sKey, sData, sFile)
-        PutVBPrivateProfileString = iTemp
+        PutVBPrivateProfileString = WritePrivateProfileString(sApp, sKey, sData, sFile)
     End Function
 End Module

@@ -77,7 +77,7 @@ Partial Public Class WordTypingModule
         LogMsg("Document Close, " & SaveChanges)
 
         nCloseIt = ITypingModule_DoDocActionPrivate(TypingModuleSupport.DocAction.ACTION_CLOSE, _
-             CBool(SaveChanges), "", "")
+             SaveChanges, "", "")
         LogMsg("Document Close complete, " & nCloseIt)
         Return nCloseIt
     End Function

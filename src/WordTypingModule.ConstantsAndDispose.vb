@@ -157,7 +157,7 @@ Partial Public Class WordTypingModule
         wdDoc = m_objWP.ActiveDocument
         LogMsg("CBD: GetOrdered")
         lBMCount = GetOrderedBookmarks(wdDoc, uBMData)
-        LogMsg("CBD: Done Get Ordered returned " & CStr(lBMCount))
+        LogMsg("CBD: Done Get Ordered returned " & lBMCount)
         ' Entries are read from index 1 up to the returned count; a count of zero skips the loop.
         For i = lBMCount To 1 Step -1
             LogMsg("Look at bm at index " & i)

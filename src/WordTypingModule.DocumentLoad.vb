@@ -200,10 +200,7 @@ VBError:
     End Property
 
     Function DocumentPrint() As Integer
-        Dim iRet As Integer
-        iRet = ITypingModule_DoDocActionPrivate(DocAction.ACTION_PRINT, True, "", "")
-
-        DocumentPrint = iRet
+        DocumentPrint = ITypingModule_DoDocActionPrivate(DocAction.ACTION_PRINT, True, "", "")
     End Function
 
     Function DocumentSave() As Integer
@@ -316,7 +313,7 @@ VBError:
     Private ReadOnly Property ItalicCharCount(ByVal CountType As TM_COUNT_SECTION) As Integer
         Get
             ' m_aCounts must be sized to hold every TM_COUNT_SECTION value, or this raises.
-            ItalicCharCount = CType(m_aCounts(CountType), VS_CHAR_COUNT).lItalicCount
+            ItalicCharCount = m_aCounts(CountType).lItalicCount
         End Get
     End Property
 

@@ -267,10 +267,8 @@ Partial Public Class WordTypingModule
             LogMsg("DFBD: Done activation")
 
             Dim nDocInitCharCount As Integer
-            ' The extra parentheses pass the property's value, so a ByRef parameter cannot write
-            ' back to ActiveDocument.
-            nDocInitCharCount = FillBookmarksWithData((m_objWP.ActiveDocument), TypingModuleSupport.gtInfo)
-            LogMsg("DFBD: Done FBWD call w/ char count=" & CStr(nDocInitCharCount))
+            nDocInitCharCount = FillBookmarksWithData(m_objWP.ActiveDocument, TypingModuleSupport.gtInfo)
+            LogMsg("DFBD: Done FBWD call w/ char count=" & nDocInitCharCount)
             ' Adds the characters inserted by the bookmarks to the stored starting count, e.g.
             ' 1200 + 150 = 1350. A negative stored count is left unchanged.
             If nDocInitCharCount <> 0 Then
