@@ -758,13 +758,13 @@ L1:                                                         '<Annotate-5139>
             lRead = Useful.GetPrivateProfileSection(sSection, sInBuf, lStartLen, sInFile)
         Loop While lRead = (lStartLen - 2) And lStartLen <= 32000
         ' Only the characters read count; the NUL that ends the last entry adds no entry.
-        sInBuf = Left(sInBuf, lRead).TrimEnd(Chr(0))
+        sInBuf = Left(sInBuf, lRead).TrimEnd(vbNullChar)
         'read in the buffer from the profile section.
         If Len(sInBuf) Then
             Dim i As Int32
             Dim asNamedData() As String
-            ' Entries are separated by Chr(0) in the section buffer.
-            asNamedData = sInBuf.Split(Chr(0))
+            ' Entries are separated by vbNullChar in the section buffer.
+            asNamedData = sInBuf.Split(vbNullChar)
             For i = 0 To asNamedData.Length - 1
                 lIndex = lIndex + 1
                 ' Only the first "=" splits name from value, so values may contain "=". An entry

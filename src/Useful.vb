@@ -19,9 +19,9 @@ Module Useful
         If (GetPrivateProfileString(sHeading, sGroup, sDefault, sTemp, Len(sTemp), sFile) = 0) Then
             GetVBPrivateProfileString = ""
         Else
-            ' The API ends the value with Chr(0). Keep only what comes before it so the padding
+            ' The API ends the value with vbNullChar. Keep only what comes before it so the padding
             ' spaces are dropped.
-            iLength = InStr(sTemp, Chr(0), CompareMethod.Binary)
+            iLength = InStr(sTemp, vbNullChar, CompareMethod.Binary)
             If iLength = 0 Then
                 sTemp = ""
             ElseIf iLength > 0 Then

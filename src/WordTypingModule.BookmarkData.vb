@@ -126,8 +126,8 @@ Partial Public Class WordTypingModule
           Case UCase("JobNumber")
             sData = gtInfo.lJobNum
           Case UCase("OriginalJobNumber")
-            ' When lOrgJobNum is -3, sData stays empty and the bookmark is left unfilled.
-            If (gtInfo.lOrgJobNum <> -3) Then
+            ' When lOrgJobNum is VD_NODATA, sData stays empty and the bookmark is left unfilled.
+            If (gtInfo.lOrgJobNum <> VD_NODATA) Then
               sData = gtInfo.lOrgJobNum
             End If
           Case UCase("DoctorID")

@@ -138,12 +138,11 @@ Partial Public Class WordTypingModule
         If wdDoc.Application.Dialogs(WdWordDialog.wdDialogToolsSpellingAndGrammar).Show() = -1 Then
             wdDoc.Repaginate()
             If sDup = "Y" Then
-                ' 262148 is 262144 (bring the box to the foreground) + 4 (Yes/No). 256 makes No
-                ' the default button, and 48 shows the exclamation icon.
+                ' 262144 keeps the box on top of other windows; No is the default button.
                 MsgResult = MsgBox("There are duplicate speaker token paragraphs in this document. Example:  Two ""Q:""s in a row, two ""A:""s in a row." & vbNewLine & _
                                 vbNewLine & "Click Yes if you want to Complete the document without fixing it." & vbNewLine & vbNewLine & _
                                 "Click No to stop the Completion process so you can fix the document." & vbNewLine & vbNewLine & _
-                                "Continue with document completion?", 262148 + 256 + 48, "VoiceScribe")
+                                "Continue with document completion?", 262144 + vbYesNo + vbDefaultButton2 + vbExclamation, "VoiceScribe")
                 ' Jumping here skips setting nRet to 0, so the function returns 1.
                 If MsgResult <> Microsoft.VisualBasic.MsgBoxResult.Yes Then GoTo abortcompletion
             End If
@@ -154,7 +153,7 @@ Partial Public Class WordTypingModule
                 MsgResult = MsgBox("Error!!! This document is less than ½ page. If this is not to be processed, please check the QA box on the main VoiceScribe window before you return it." & vbNewLine & _
                                 vbNewLine & "Click Yes if you have checked the QA box and want to Complete the document now." & vbNewLine & vbNewLine & _
                                 "Click No to stop the Completion process so you can fix the document." & vbNewLine & vbNewLine & _
-                                "Continue with document completion?", 262148 + 256 + 48, "VoiceScribe")
+                                "Continue with document completion?", 262144 + vbYesNo + vbDefaultButton2 + vbExclamation, "VoiceScribe")
                 If MsgResult <> Microsoft.VisualBasic.MsgBoxResult.Yes Then GoTo abortcompletion
             End If
             '*******************

@@ -252,8 +252,8 @@ PROC_ERR:
 
             ' This reverses the encoding in PutTMStoredString. Stored data that already contains
             ' "||||" or "~~~~" comes back as line breaks.
-            sRet = sRet.Replace("||||", Chr(13))
-            sRet = sRet.Replace("~~~~", Chr(10))
+            sRet = sRet.Replace("||||", vbCr)
+            sRet = sRet.Replace("~~~~", vbLf)
         End If
 
         Return sRet
@@ -263,7 +263,7 @@ PROC_ERR:
     Private Sub PutTMStoredString(ByVal sKey As String, ByVal sFile As String, ByVal sData As String)
 
         ' LF is replaced before CR, so "a" & vbCrLf & "b" is stored as "*@!|((~a||||~~~~b*@!|((~".
-        Useful.PutVBPrivateProfileString("Typing Module", sKey, TM_DATA_DELIM & sData.Replace(Chr(10), "~~~~").Replace(Chr(13), "||||") & TM_DATA_DELIM, sFile)
+        Useful.PutVBPrivateProfileString("Typing Module", sKey, TM_DATA_DELIM & sData.Replace(vbLf, "~~~~").Replace(vbCr, "||||") & TM_DATA_DELIM, sFile)
 
     End Sub
 
