@@ -136,11 +136,11 @@ Module TypingModuleSupport
         ''' Every [CMP DESC] entry as read, names without spaces, in the pair layout of
         ''' VW_ReadSection.
         ''' </summary>
-        Public aCMPDescLiteral() As String '<Annotate-5139>
+        Public aCMPDescLiteral() As String
         ''' <summary>
         ''' Lines of "name, delimiter, data" separated by vbCr, as built by ReadDocumentKey.
         ''' </summary>
-        Public DocumentKey As String '<Annotate-5139>
+        Public DocumentKey As String
 
     End Structure
     Public Structure TM_STATISTICS
@@ -416,8 +416,8 @@ L0:
         On Error Resume Next
         InitDMTFileText = sRet
         Exit Function
-L1:                                                                         '<Annotate-4183>
-        Resume L0                                                           '<Annotate-4183>
+L1:
+        Resume L0
     End Function
     ''' <summary>
     ''' Returns 0 on success, or the error number of the first failure. Fields after the failing
@@ -433,30 +433,30 @@ L1:                                                                         '<An
         Dim sInFile As String
         Dim sTemp As String
         Dim lError As Int32
-        On Error GoTo L1          '<Annotate-4183>
+        On Error GoTo L1
 
         lError = 0
         sInFile = t.sTxtFile
 
         '-- Doctor ID
-        t.sDoctorID = Useful.GetVBPrivateProfileString("CMP DESC", "Doctor ID", 8, sInFile) '<Annotate-3866>
+        t.sDoctorID = Useful.GetVBPrivateProfileString("CMP DESC", "Doctor ID", 8, sInFile)
         '-- Patient First Name
-        t.sPatFirstName = Useful.GetVBPrivateProfileString("CMP DESC", "Patient First Name", 20, sInFile) '<Annotate-3866>
+        t.sPatFirstName = Useful.GetVBPrivateProfileString("CMP DESC", "Patient First Name", 20, sInFile)
 
         '-- Patient Last Name
-        t.sPatLastName = Useful.GetVBPrivateProfileString("CMP DESC", "Patient Last Name", 20, sInFile) '<Annotate-3866>
+        t.sPatLastName = Useful.GetVBPrivateProfileString("CMP DESC", "Patient Last Name", 20, sInFile)
 
-        '-- Patient ID                                                                                               '<Annotate-3866>
-        t.sPatID = Useful.GetVBPrivateProfileString("CMP DESC", "Patient ID", 10, sInFile)                           '<Annotate-3866>
+        '-- Patient ID
+        t.sPatID = Useful.GetVBPrivateProfileString("CMP DESC", "Patient ID", 10, sInFile)
 
         '-- Tran ID
-        t.sTranID = Useful.GetVBPrivateProfileString("CMP DESC", "Tran ID", 10, sInFile) '<Annotate-3866>
+        t.sTranID = Useful.GetVBPrivateProfileString("CMP DESC", "Tran ID", 10, sInFile)
 
         '-- Voice File Name - but not the path
-        t.sVoiceName = Path.GetFileName(Useful.GetVBPrivateProfileString("CMP DESC", "VoiceName", 200, sInFile)) '<Annotate-3866>
+        t.sVoiceName = Path.GetFileName(Useful.GetVBPrivateProfileString("CMP DESC", "VoiceName", 200, sInFile))
 
         '-- Voice Size
-        sTemp = Useful.GetVBPrivateProfileString("CMP DESC", "VoiceSize", 20, sInFile) '<Annotate-3866>
+        sTemp = Useful.GetVBPrivateProfileString("CMP DESC", "VoiceSize", 20, sInFile)
         If Len(sTemp) = 0 Then
             t.lVoiceSize = VD_NODATA
         Else
@@ -464,7 +464,7 @@ L1:                                                                         '<An
         End If
 
         '-- Voice Secs
-        sTemp = Useful.GetVBPrivateProfileString("CMP DESC", "VoiceSecs", 20, sInFile) '<Annotate-3866>
+        sTemp = Useful.GetVBPrivateProfileString("CMP DESC", "VoiceSecs", 20, sInFile)
         If Len(sTemp) = 0 Then
             t.lVoiceSecs = VD_NODATA
         Else
@@ -472,7 +472,7 @@ L1:                                                                         '<An
         End If
 
         '-- Job Num
-        sTemp = Useful.GetVBPrivateProfileString("CMP DESC", "JobNum", 20, sInFile) '<Annotate-3866>
+        sTemp = Useful.GetVBPrivateProfileString("CMP DESC", "JobNum", 20, sInFile)
         If Len(sTemp) = 0 Then
             t.lJobNum = VD_NODATA
         Else
@@ -480,10 +480,10 @@ L1:                                                                         '<An
         End If
 
         '-- Jobs
-        t.sJobs = Useful.GetVBPrivateProfileString("CMP DESC", "Jobs", 2000, sInFile) '<Annotate-3866>
+        t.sJobs = Useful.GetVBPrivateProfileString("CMP DESC", "Jobs", 2000, sInFile)
 
         '-- Source ID
-        sTemp = Useful.GetVBPrivateProfileString("CMP DESC", "Source ID", 20, sInFile) '<Annotate-3866>
+        sTemp = Useful.GetVBPrivateProfileString("CMP DESC", "Source ID", 20, sInFile)
         If Len(sTemp) = 0 Then
             t.lSourceID = VD_NODATA
         Else
@@ -491,7 +491,7 @@ L1:                                                                         '<An
         End If
 
         '-- Original JobNum
-        sTemp = Useful.GetVBPrivateProfileString("CMP DESC", "Original JobNum", 20, sInFile) '<Annotate-3866>
+        sTemp = Useful.GetVBPrivateProfileString("CMP DESC", "Original JobNum", 20, sInFile)
         If Len(sTemp) = 0 Then
             t.lOrgJobNum = VD_NODATA
         Else
@@ -499,7 +499,7 @@ L1:                                                                         '<An
         End If
 
         '-- RQError
-        sTemp = Useful.GetVBPrivateProfileString("CMP DESC", "RQError", 20, sInFile) '<Annotate-3866>
+        sTemp = Useful.GetVBPrivateProfileString("CMP DESC", "RQError", 20, sInFile)
         If Len(sTemp) = 0 Then
             t.lRQError = VD_NODATA
         Else
@@ -507,7 +507,7 @@ L1:                                                                         '<An
         End If
 
         '-- Control 
-        sTemp = Useful.GetVBPrivateProfileString("CMP DESC", "Control", 20, sInFile) '<Annotate-3866>
+        sTemp = Useful.GetVBPrivateProfileString("CMP DESC", "Control", 20, sInFile)
         If Len(sTemp) = 0 Then
             t.lControl = VD_NODATA
         Else
@@ -516,30 +516,30 @@ L1:                                                                         '<An
 
         '-- Names (used as alternate lookups
         '-- Author Name
-        t.sAuthorName = Useful.GetVBPrivateProfileString("CMP DESC", "Author Name", 40, sInFile) '<Annotate-3866>
+        t.sAuthorName = Useful.GetVBPrivateProfileString("CMP DESC", "Author Name", 40, sInFile)
 
         '-- Subject Name
-        t.sSubjectName = Useful.GetVBPrivateProfileString("CMP DESC", "Subject Name", 40, sInFile) '<Annotate-3866>
+        t.sSubjectName = Useful.GetVBPrivateProfileString("CMP DESC", "Subject Name", 40, sInFile)
 
         '-- Author Times
-        t.sAuthorTime = Useful.GetVBPrivateProfileString("CMP DESC", "Author Time", 40, sInFile) '<Annotate-3866>
+        t.sAuthorTime = Useful.GetVBPrivateProfileString("CMP DESC", "Author Time", 40, sInFile)
 
         '-- IDs: preferred 
         '-- Author ID
-        t.sAuthorID = Useful.GetVBPrivateProfileString("CMP DESC", "Author ID", 20, sInFile) '<Annotate-3866>
+        t.sAuthorID = Useful.GetVBPrivateProfileString("CMP DESC", "Author ID", 20, sInFile)
 
         '-- Subject ID
-        t.sSubjectID = Useful.GetVBPrivateProfileString("CMP DESC", "Subject ID", 20, sInFile) '<Annotate-3866>
+        t.sSubjectID = Useful.GetVBPrivateProfileString("CMP DESC", "Subject ID", 20, sInFile)
 
         ' Dictated Time takes precedence. The Author Time read earlier is overwritten here and
         ' only used again as the fallback.
-        t.sAuthorTime = Useful.GetVBPrivateProfileString("CMP DESC", "Dictated Time", 40, sInFile) '<Annotate-3866>
+        t.sAuthorTime = Useful.GetVBPrivateProfileString("CMP DESC", "Dictated Time", 40, sInFile)
         If Len(t.sAuthorTime) = 0 Then
-            t.sAuthorTime = Useful.GetVBPrivateProfileString("CMP DESC", "Author Time", 40, sInFile) '<Annotate-3866>
+            t.sAuthorTime = Useful.GetVBPrivateProfileString("CMP DESC", "Author Time", 40, sInFile)
         End If
 
         '-- work type
-        sTemp = Useful.GetVBPrivateProfileString("CMP DESC", "Work Type", 20, sInFile) '<Annotate-3866>
+        sTemp = Useful.GetVBPrivateProfileString("CMP DESC", "Work Type", 20, sInFile)
         If Len(sTemp) = 0 Then
             t.dWorkType = VD_NODATA
         Else
@@ -547,7 +547,7 @@ L1:                                                                         '<An
         End If
 
         '-- department
-        sTemp = Useful.GetVBPrivateProfileString("CMP DESC", "Department", 20, sInFile) '<Annotate-3866>
+        sTemp = Useful.GetVBPrivateProfileString("CMP DESC", "Department", 20, sInFile)
         If Len(sTemp) = 0 Then
             t.dDepartment = VD_NODATA
         Else
@@ -555,7 +555,7 @@ L1:                                                                         '<An
         End If
 
         '-- Location Code: LocationName or Location Code
-        sTemp = Useful.GetVBPrivateProfileString("CMP DESC", "Location Code", 20, sInFile) '<Annotate-3866>
+        sTemp = Useful.GetVBPrivateProfileString("CMP DESC", "Location Code", 20, sInFile)
         If Len(sTemp) = 0 Then
             t.dLocationCode = VD_NODATA
         Else
@@ -563,7 +563,7 @@ L1:                                                                         '<An
         End If
 
         '-- account
-        sTemp = Useful.GetVBPrivateProfileString("CMP DESC", "Account", 20, sInFile) '<Annotate-3866>
+        sTemp = Useful.GetVBPrivateProfileString("CMP DESC", "Account", 20, sInFile)
         If Len(sTemp) = 0 Then
             t.dAccount = VD_NODATA
         Else
@@ -571,7 +571,7 @@ L1:                                                                         '<An
         End If
 
         '-- user field is msot of the time, not needed
-        sTemp = Useful.GetVBPrivateProfileString("CMP DESC", "User Field1", 20, sInFile) '<Annotate-3866>
+        sTemp = Useful.GetVBPrivateProfileString("CMP DESC", "User Field1", 20, sInFile)
         If Len(sTemp) = 0 Then
             t.dUserField1 = VD_NODATA
         Else
@@ -579,7 +579,7 @@ L1:                                                                         '<An
         End If
 
         '-- user field is msot of the time, not needed
-        sTemp = Useful.GetVBPrivateProfileString("CMP DESC", "User Field2", 20, sInFile) '<Annotate-3866>
+        sTemp = Useful.GetVBPrivateProfileString("CMP DESC", "User Field2", 20, sInFile)
         If Len(sTemp) = 0 Then
             t.dUserField2 = VD_NODATA
         Else
@@ -587,7 +587,7 @@ L1:                                                                         '<An
         End If
 
         '-- user field is msot of the time, not needed
-        sTemp = Useful.GetVBPrivateProfileString("CMP DESC", "User Field3", 20, sInFile) '<Annotate-3866>
+        sTemp = Useful.GetVBPrivateProfileString("CMP DESC", "User Field3", 20, sInFile)
         If Len(sTemp) = 0 Then
             t.dUserField3 = VD_NODATA
         Else
@@ -595,7 +595,7 @@ L1:                                                                         '<An
         End If
 
         '-- user field is msot of the time, not needed
-        sTemp = Useful.GetVBPrivateProfileString("CMP DESC", "User Field4", 20, sInFile) '<Annotate-3866>
+        sTemp = Useful.GetVBPrivateProfileString("CMP DESC", "User Field4", 20, sInFile)
         If Len(sTemp) = 0 Then
             t.dUserField4 = VD_NODATA
         Else
@@ -604,37 +604,37 @@ L1:                                                                         '<An
 
 
         '-- Location Name
-        t.sLocationName = Useful.GetVBPrivateProfileString("CMP DESC", "Location Name", 24, sInFile) '<Annotate-3866>
+        t.sLocationName = Useful.GetVBPrivateProfileString("CMP DESC", "Location Name", 24, sInFile)
 
         '-- Department Name
-        t.sDepartmentName = Useful.GetVBPrivateProfileString("CMP DESC", "Department Name", 24, sInFile) '<Annotate-3866>
+        t.sDepartmentName = Useful.GetVBPrivateProfileString("CMP DESC", "Department Name", 24, sInFile)
 
         '-- Work Type Name
-        t.sWorkTypeName = Useful.GetVBPrivateProfileString("CMP DESC", "Work Type Name", 24, sInFile) '<Annotate-3866>
+        t.sWorkTypeName = Useful.GetVBPrivateProfileString("CMP DESC", "Work Type Name", 24, sInFile)
 
         '-- Account Name
-        t.sAccountName = Useful.GetVBPrivateProfileString("CMP DESC", "Account Name", 24, sInFile) '<Annotate-3866>
+        t.sAccountName = Useful.GetVBPrivateProfileString("CMP DESC", "Account Name", 24, sInFile)
 
         '******** note that the following code matches the functionality of the 
         '******** existing WIP code.  The AttendingID is used as the 
         '******** Attending author as described by the Attending Name
         '******** this is really the diagnosing physician.
-        t.sAttendingID = Useful.GetVBPrivateProfileString("CMP DESC", "AttendingID", 15, sInFile) '<Annotate-3866>
-        t.sAttendingName = Useful.GetVBPrivateProfileString("CMP DESC", "AttendingName", 100, sInFile) '<Annotate-3866>
+        t.sAttendingID = Useful.GetVBPrivateProfileString("CMP DESC", "AttendingID", 15, sInFile)
+        t.sAttendingName = Useful.GetVBPrivateProfileString("CMP DESC", "AttendingName", 100, sInFile)
 
         '******** These values are deprecated but left here for backwards compatability in the extremely unlikely event an older version of the TM writes out these unused values ********
         '******** There is no need to evaluate the Initials or Signature of the Author, Transcriptionist, or Proofer for the purposes of the transcription workflow
         '******** The source of these values is Workstations of the Server/Department Configuration and these actual values may or may not be configured by a customer. Values will always be missing or nonsense.
 
-        t.AuthorInitials = Useful.GetVBPrivateProfileString("CMP DESC", "AuthorInitials", 100, sInFile) '<Annotate-3866>
-        t.AuthorSig = Useful.GetVBPrivateProfileString("CMP DESC", "AuthorSig", 100, sInFile) '<Annotate-3866>
-        t.TranInitials = Useful.GetVBPrivateProfileString("CMP DESC", "TranInitials", 100, sInFile) '<Annotate-3866>
-        t.TranName = Useful.GetVBPrivateProfileString("CMP DESC", "TranName", 100, sInFile) '<Annotate-3866>
-        t.QAInitials = Useful.GetVBPrivateProfileString("CMP DESC", "QAInitials", 100, sInFile) '<Annotate-3866>
-        t.QAName = Useful.GetVBPrivateProfileString("CMP DESC", "QAName", 100, sInFile) '<Annotate-3866>
+        t.AuthorInitials = Useful.GetVBPrivateProfileString("CMP DESC", "AuthorInitials", 100, sInFile)
+        t.AuthorSig = Useful.GetVBPrivateProfileString("CMP DESC", "AuthorSig", 100, sInFile)
+        t.TranInitials = Useful.GetVBPrivateProfileString("CMP DESC", "TranInitials", 100, sInFile)
+        t.TranName = Useful.GetVBPrivateProfileString("CMP DESC", "TranName", 100, sInFile)
+        t.QAInitials = Useful.GetVBPrivateProfileString("CMP DESC", "QAInitials", 100, sInFile)
+        t.QAName = Useful.GetVBPrivateProfileString("CMP DESC", "QAName", 100, sInFile)
 
         '-- Priority
-        sTemp = Useful.GetVBPrivateProfileString("CMP DESC", "Priority", 20, sInFile) '<Annotate-3866>
+        sTemp = Useful.GetVBPrivateProfileString("CMP DESC", "Priority", 20, sInFile)
         If Len(sTemp) = 0 Then
             t.iPriority = VD_NODATA
         Else
@@ -642,7 +642,7 @@ L1:                                                                         '<An
         End If
 
         '-- LogicalUnit
-        sTemp = Useful.GetVBPrivateProfileString("CMP DESC", "Logical Unit", 20, sInFile) '<Annotate-3866>
+        sTemp = Useful.GetVBPrivateProfileString("CMP DESC", "Logical Unit", 20, sInFile)
         If Len(sTemp) = 0 Then
             t.iLogicalUnit = VD_NODATA
         Else
@@ -650,7 +650,7 @@ L1:                                                                         '<An
         End If
 
         '-- Prhysical Unit
-        sTemp = Useful.GetVBPrivateProfileString("CMP DESC", "Physical Unit", 20, sInFile) '<Annotate-3866>
+        sTemp = Useful.GetVBPrivateProfileString("CMP DESC", "Physical Unit", 20, sInFile)
         If Len(sTemp) = 0 Then
             t.iPhysicalUnit = VD_NODATA
         Else
@@ -658,7 +658,7 @@ L1:                                                                         '<An
         End If
 
         '-- System ID
-        sTemp = Useful.GetVBPrivateProfileString("CMP DESC", "System ID", 20, sInFile) '<Annotate-3866>
+        sTemp = Useful.GetVBPrivateProfileString("CMP DESC", "System ID", 20, sInFile)
         If Len(sTemp) = 0 Then
             t.lSystemID = VD_NODATA
         Else
@@ -671,22 +671,21 @@ L1:                                                                         '<An
         t.aAdditionalInfo(0) = ""
         VW_ReadAdditionalInfoTM(sInFile, t.aAdditionalInfo, 0)
 
-        t.DocumentKey = ReadDocumentKey(t.sTxtFile) '<Annotate-5139>
+        t.DocumentKey = ReadDocumentKey(t.sTxtFile)
 
-        ReDim t.aCMPDescLiteral(1) '<Annotate-5139>
-        t.aCMPDescLiteral(0) = "" '<Annotate-5139>
+        ReDim t.aCMPDescLiteral(1)
+        t.aCMPDescLiteral(0) = ""
         ' True strips spaces from the key names, so the literal copy uses names like "DoctorID".
-        VW_ReadSection(sInFile, "CMP DESC", t.aCMPDescLiteral, True) '<Annotate-5139>
-L0:                                                         '<Annotate-5139>
-        On Error Resume Next                                '<Annotate-5139>
-        VW_ReadTextFileTM = lError                          '<Annotate-5139>
-        Exit Function                                       '<Annotate-5139>
-L1:                                                         '<Annotate-5139>
-        lError = Err.Number                                 '<Annotate-5139>
-        Resume L0                                           '<Annotate-5139>
+        VW_ReadSection(sInFile, "CMP DESC", t.aCMPDescLiteral, True)
+L0:
+        On Error Resume Next
+        VW_ReadTextFileTM = lError
+        Exit Function
+L1:
+        lError = Err.Number
+        Resume L0
     End Function
 
-    '<Annotate-5139>
     Private Function ReadDocumentKey(ByVal DataFile As String) As String
         Dim result As String = ""
         Dim fcount As Integer
@@ -782,7 +781,7 @@ L1:                                                         '<Annotate-5139>
                     sName = Replace(sName, " ", "")
                 End If
 
-                ReDim Preserve aData(2 * lIndex)                                                '<Annotate-5139>
+                ReDim Preserve aData(2 * lIndex)
                 aData(2 * lIndex - 1) = sName
                 aData(2 * lIndex) = sData
             Next i
