@@ -8,15 +8,15 @@ Partial Public Class WordTypingModule
                                             ByVal bClearCounts As Boolean)
         Dim i As Integer
         Dim wdChr
-        Dim lng As Integer
+        Dim lCharCount As Integer
 
         ' Without clearing, both the counts and the on/off state carry over from the previous
         ' call, so a run can continue across calls.
         If bClearCounts Then TypingModuleSupport.ClearCounts(tData)
 
-        lng = wdChars.Count
+        lCharCount = wdChars.Count
         ' Word collections start at 1.
-        For i = 1 To lng
+        For i = 1 To lCharCount
             wdChr = wdChars(i)
             tData.lCount = tData.lCount + 1
             ' Only the plain space character (32) is counted, not tabs or other white space.
@@ -91,7 +91,7 @@ Partial Public Class WordTypingModule
         ' 1 means the document was not completed. The result becomes 0 only when the spelling
         ' dialog returns -1 and the user accepts every warning.
         Dim nRet As Integer = 1
-        Dim i
+        Dim oPara
         Dim wdPara
         Dim tPara
         Dim sLastToken As Object
@@ -102,8 +102,8 @@ Partial Public Class WordTypingModule
         ALGFormattingMacro(wdDoc)
         ' "XX" matches no token, so the first speaker paragraph is never flagged.
         sLastToken = "XX"
-        For Each i In wdDoc.Paragraphs
-            wdPara = i.Range
+        For Each oPara In wdDoc.Paragraphs
+            wdPara = oPara.Range
             ' Empty paragraphs and paragraphs inside tables are skipped for the duplicate check.
             If (wdPara.Text.Length > 0) And (Not wdPara.Information(WdInformation.wdWithinTable)) Then
                 tPara = wdPara.Text

@@ -86,7 +86,7 @@ wDocNotesModifyError:
 
         Dim tBM As Object
         Dim sParts() As String
-        Dim tbmName As String
+        Dim sBMType As String
         Dim Index As Integer
 
         Const mPosBMName As String = "VMTMBM_POS"
@@ -127,16 +127,16 @@ wDocNotesModifyError:
                 sParts = tBM.Name.Split("_")
 
                 If sParts.Length >= 2 Then
-                    tbmName = sParts(0)
+                    sBMType = sParts(0)
                 Else
-                    tbmName = ""
+                    sBMType = ""
                 End If
 
                 'get name docnote field marker -
                 'currently the field marker
                 'is of type Variable, and has
                 'a bookmark name of "VMTMBM_distinctText"
-                If tbmName = "VMTMBM" And tBM.Name.ToString.ToUpper <> mPosBMName.ToUpper Then
+                If sBMType = "VMTMBM" And tBM.Name.ToString.ToUpper <> mPosBMName.ToUpper Then
 
                     oDocNote = New TMDocNote()
 
